@@ -18,17 +18,16 @@ Public Class InstallerTests
     ReadOnly output As New StringBuilder
     Dim program As Process
 
-    Private Shared Function Run(ByVal file As String, ByVal args As String, Optional ByVal workDir As String = Nothing) As Process
+    Private Shared Function Run(ByVal file As String, ByVal args As String, Optional ByVal workDir As String = Nothing,
+                                Optional ByVal tmpDir As String = Nothing) As Process
         Dim info As New ProcessStartInfo(file, args) With {.UseShellExecute = False, .RedirectStandardOutput = True}
         If workDir IsNot Nothing Then info.WorkingDirectory = workDir
+        If tmpDir IsNot Nothing Then info.EnvironmentVariables("TMPDIR") = tmpDir
         Return Process.Start(info)
     End Function
 
     Private Sub StartProgram(ByVal workDir As String, ByVal tmpDir As String)
-        Dim info As New ProcessStartInfo("mono", """" & Path.Combine(Root, "src", "bin", "Debug", "net48", "SQLExpress2008R264bit.exe") & """") With {
-            .UseShellExecute = False, .RedirectStandardOutput = True, .WorkingDirectory = workDir}
-        info.EnvironmentVariables("TMPDIR") = tmpDir
-        program = Process.Start(info)
+        program = Run("mono", """" & Path.Combine(Root, "src", "bin", "Debug", "net48", "SQLExpress2008R264bit.exe") & """", workDir, tmpDir)
         AddHandler program.OutputDataReceived, Sub(s, e)
                                                    SyncLock output
                                                        If e.Data IsNot Nothing Then output.AppendLine(e.Data)
