@@ -101,12 +101,12 @@ Public Class InstallerTests
         StartProgram(StubBin, scratch)
         Answer(Welcome)
         Answer(Finished)
+        AssertEnds()
         For Each switch As String In {"/QS", "/ACTION=Install", "/FEATURES=SQL", "/INSTANCENAME=SQLEXPRESS",
                                       "/INSTANCEID=SQLEXPRESS", "/ENABLERANU=1",
                                       "/SQLSVCACCOUNT=NT Authority\Network Service", "/AddCurrentUserAsSqlAdmin"}
             Assert.Contains(StandIn & switch & Environment.NewLine, Printed)
         Next
-        AssertEnds()
         Assert.False(File.Exists(Path.Combine(scratch, "SQLEXPR_x64_ENU.exe")))
     End Sub
 
